@@ -277,6 +277,7 @@ Public Class PI
                 oContextMenuStrip.Items.Add(New ToolStripMenuItem(oContainedInItem.ToString, Nothing, AddressOf OpenItemMaintForm) With {.Tag = oContainedInItem, .ForeColor = If(oContainedInItem.Status = IBS_DAL.enumItemStatus.Active, Color.Black, Color.Red)})
             Next
 
+            _ContextMenuStrip = oContextMenuStrip
             oContextMenuStrip.Show(Control.MousePosition)
         Catch ex As myAppException
             ErrorMsg(ex.Message)
