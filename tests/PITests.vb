@@ -1,5 +1,4 @@
 Imports System.Collections.Concurrent
-Imports System.Drawing
 Imports System.Reflection
 Imports System.Threading
 Imports J2BasePI
