@@ -75,7 +75,7 @@ Namespace NORVORA.J2Graphics
 
         ''' <summary>The font, made smaller in half points until the text fits the size.</summary>
         Public Function GetFontToFit(Text As String, oSize As SizeF, oSF As StringFormat, oFont As Font) As Font
-            Using G As Graphics = Graphics.FromImage(New Bitmap(1, 1))
+            Using bmp As New Bitmap(1, 1), G As Graphics = Graphics.FromImage(bmp)
                 Do While oFont.Size > 1
                     Dim oMeasured As SizeF = G.MeasureString(Text, oFont, Integer.MaxValue, oSF)
                     If oMeasured.Width <= oSize.Width AndAlso oMeasured.Height <= oSize.Height Then Exit Do
