@@ -247,23 +247,26 @@ Public Class PI
         If enuStatus = enumStatus.GotData Then
             ' The cached GotData image is drawn on directly; the opaque black fill covers the
             ' previous count before the new one is written.
-            Dim oG As Graphics = Graphics.FromImage(oImage)
-            oG.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
-            Dim oSF As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.Word}
-            ' The badge is the bottom-right quarter: on the 40x20 image it starts at (20,10) and
-            ' is 20x10.
-            Dim oRectangle As New RectangleF(oImage.Width / 2, oImage.Height / 2, oImage.Width / 2, oImage.Height / 2)
-            ' The font is shrunk from 6pt bold until the count fits the badge.
-            Dim oFont As Font = GetFontToFit(_ContainedIn.Count.ToString, oRectangle.Size, oSF, New Font("Microsoft Sans Serif", 6, FontStyle.Bold))
-            oG.FillRectangle(New SolidBrush(Color.Black), oRectangle)
-            oG.DrawString(_ContainedIn.Count.ToString, oFont, New SolidBrush(Color.White), oRectangle, oSF)
+            Using oG As Graphics = Graphics.FromImage(oImage)
+                oG.TextRenderingHint = Drawing.Text.TextRenderingHint.ClearTypeGridFit
+                Using oSF As New StringFormat With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center, .Trimming = StringTrimming.Word}
+                    ' The badge is the bottom-right quarter: on the 40x20 image it starts at (20,10) and
+                    ' is 20x10.
+                    Dim oRectangle As New RectangleF(oImage.Width / 2, oImage.Height / 2, oImage.Width / 2, oImage.Height / 2)
+                    ' The font is shrunk from 6pt bold until the count fits the badge.
+                    Using oStartFont As New Font("Microsoft Sans Serif", 6, FontStyle.Bold), oFont As Font = GetFontToFit(_ContainedIn.Count.ToString, oRectangle.Size, oSF, oStartFont)
+                        oG.FillRectangle(Brushes.Black, oRectangle)
+                        oG.DrawString(_ContainedIn.Count.ToString, oFont, Brushes.White, oRectangle, oSF)
+                    End Using
+                End Using
+            End Using
         End If
 
         Me.Image = oImage
 
     End Sub
 
-    Private _CancellationTokenSources As New BlockingCollection(Of CancellationTokenSource)
+    Private _CancellationTokenSources As New ConcurrentDictionary(Of CancellationTokenSource, Boolean)
     Private _ContainedIn As New BlockingCollection(Of clsContainedIn)
 
     Private Sub PI_Click(sender As Object, e As EventArgs) Handles Me.Click
@@ -277,6 +280,7 @@ Public Class PI
                 oContextMenuStrip.Items.Add(New ToolStripMenuItem(oContainedInItem.ToString, Nothing, AddressOf OpenItemMaintForm) With {.Tag = oContainedInItem, .ForeColor = If(oContainedInItem.Status = IBS_DAL.enumItemStatus.Active, Color.Black, Color.Red)})
             Next
 
+            _ContextMenuStrip?.Dispose()
             _ContextMenuStrip = oContextMenuStrip
             oContextMenuStrip.Show(Control.MousePosition)
         Catch ex As myAppException
@@ -336,23 +340,26 @@ Public Class PI
                     _ContainedIn.TryTake(Item)
                 Next
             End If
-            ' The list is cleared before this check, so an empty selection leaves no stale
-            ' results.
-            If ItemBindingSource Is Nothing OrElse ItemBindingSource.Current Is Nothing Then Exit Sub
             ' Cancelling every earlier lookup makes its ThrowIfCancellationRequested fire after
             ' its query returns, so a slower, older lookup never adds items for a previous stock
             ' item.
-            For Each oCancellationTokenSource In _CancellationTokenSources
+            For Each oCancellationTokenSource In _CancellationTokenSources.Keys
                 Try
                     oCancellationTokenSource.Cancel()
                 Catch ex As Exception
 
                 End Try
             Next
+            ' The list is cleared and earlier lookups cancelled before this check, so an empty
+            ' selection leaves no stale results and shows no data.
+            If ItemBindingSource Is Nothing OrElse ItemBindingSource.Current Is Nothing Then
+                enuStatus = enumStatus.NoData
+                Exit Sub
+            End If
             Dim CurrentItem As IBS_DAL.IItem = CType(ItemBindingSource.Current, IBS_DAL.IItem)
             Using CTS As New CancellationTokenSource()
                 Try
-                    _CancellationTokenSources.TryAdd(CTS)
+                    _CancellationTokenSources.TryAdd(CTS, True)
                     Dim oTasks As New List(Of Task(Of List(Of clsContainedIn)))
                     oTasks.Add(GetRecipeContainedInAsync(CurrentItem, CTS.Token))
                     oTasks.Add(GetWebCategoriesContainedInAsync(CurrentItem, CTS.Token))
@@ -362,6 +369,9 @@ Public Class PI
 
                     For Each oTask In oTasks
                         GetSettings()
+                        ' A newer lookup may have started since the queries ended, also while the
+                        ' host answered for the settings; its results are the only ones kept.
+                        CTS.Token.ThrowIfCancellationRequested()
                         Dim TrimmedList As List(Of clsContainedIn)
                         ' When RemoveNonActiveItems is off, non-active entries are kept and the
                         ' menu shows them in red.
@@ -382,7 +392,7 @@ Public Class PI
                 Catch ex As OperationCanceledException
 
                 Finally
-                    _CancellationTokenSources.TryTake(CTS)
+                    _CancellationTokenSources.TryRemove(CTS, Nothing)
                 End Try
             End Using
 

@@ -85,6 +85,20 @@ Public Class PITests
         Assert.Equal(PI.enumStatus.NoData, oPI.enuStatus)
         ' The look-up for FLOUR is cancelled when SUGAR becomes current before it ends.
         Assert.Equal("R003", LookUp(oPI, "FLOUR", "SUGAR").Single.ItemCode)
+        ' Removing FLOUR while it is looked up leaves no current item: no data, and FLOUR's results never come.
+        oPI.ItemBindingSource.DataSource = IBS.Main.fGetDataConnection(False).Items.Where(Function(i) i.ItmCode = "FLOUR").ToList
+        oPI.ItemBindingSource.RemoveCurrent()
+        Dim Deadline As Date = Now.AddSeconds(1)
+        Do While Now < Deadline
+            Application.DoEvents()
+        Loop
+        Assert.Empty(LookUp(oPI))
+        Assert.Equal(PI.enumStatus.NoData, oPI.enuStatus)
+        ' SUGAR becomes current after FLOUR's queries have ended, while the host answers for the settings
+        ' that FLOUR's look-up reads before it adds its results: they are not added.
+        Dim oLate As PI = LoadPlugin(New clsPluginSettings)
+        AddHandler oLate.SettingsAction, Sub(s, e) oLate.ItemBindingSource.DataSource = IBS.Main.fGetDataConnection(False).Items.Where(Function(i) i.ItmCode = "SUGAR").ToList
+        Assert.Equal("R003", LookUp(oLate, "FLOUR").Single.ItemCode)
 
         Assert.Equal(2, LookUp(LoadPlugin(New clsPluginSettings With {.RemoveNonActiveItems = True}), "FLOUR").Count)
     End Sub
